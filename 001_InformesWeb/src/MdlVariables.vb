@@ -9,7 +9,7 @@ Imports System.Data
 ''' Connection, session and user settings shared by every form, plus the session log, connection
 ''' check, check digit and message box helpers.
 ''' </summary>
-Module MdlVariables
+Public Module MdlVariables
     Public cnxFacturas As String = "Data Source = factura.example,5001 ;Initial Catalog= facturas;Persist Security Info=True;User ID= sa; Password= <password>;Connect Timeout=40;Asynchronous Processing=true;Asynchronous Processing=true"
     Public cnxAdmin As String = "Data Source = admin.example,57209 ;Initial Catalog= Maestros;Persist Security Info=True;User ID= sa; Password= <password>;Connect Timeout=40;Asynchronous Processing=true;Asynchronous Processing=true"
     Public cnxDesarrollo As String = "Data Source = desarrollo.example,49172 ;Initial Catalog= PELDAREX_11111111;Persist Security Info=True;User ID= sa; Password= <password>;Connect Timeout=40;Asynchronous Processing=true;Asynchronous Processing=true"
