@@ -4,7 +4,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
-dotnet build Sistema.slnx -c Release -nologo -v quiet
+dotnet build Sistema.slnx -c Release -nologo -v quiet -clp:NoSummary
 paquetes=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: *//')
 runner="$paquetes/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 resultados=$(mktemp -d)

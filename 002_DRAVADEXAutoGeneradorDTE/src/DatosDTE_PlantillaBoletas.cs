@@ -1,9 +1,9 @@
 using DRAVADEX.AutoGeneradorDTE.Excepciones;
-using SelnoLix.DTE.Engine;
-using SelnoLix.DTE.Engine.Documento;
+using ChileSystems.DTE.Engine;
+using ChileSystems.DTE.Engine.Documento;
 using System;
 using System.Collections.Generic;
-using SelnoLix.DTE.Engine.Enum;
+using ChileSystems.DTE.Engine.Enum;
 
 namespace DRAVADEX.AutoGeneradorDTE
 {
@@ -16,7 +16,7 @@ namespace DRAVADEX.AutoGeneradorDTE
     {
         string idDocumento;
         string[] datos;
-        Documento miDocumento;
+        ChileSystems.DTE.Engine.Documento.Documento miDocumento;
 
         public DatosDTE_PlantillaBoletas(string datos)
         {
@@ -62,11 +62,12 @@ namespace DRAVADEX.AutoGeneradorDTE
         /// Each call builds a fresh Documento from the stored sections, so repeated calls give the
         /// same result.
         /// </summary>
-        public Documento ObtenerDocumento()
+        public ChileSystems.DTE.Engine.Documento.Documento ObtenerDocumento()
         {
-            miDocumento = new Documento();
+            miDocumento = new ChileSystems.DTE.Engine.Documento.Documento();
             miDocumento.Id = idDocumento;
             miDocumento.Encabezado = ConstruirEncabezado();
+            miDocumento.Encabezado.Totales.ImpuestosRetenciones = ConstruirImpuesto();
             miDocumento.Detalles = ConstruirDetalles();
             miDocumento.SubTotales = ConstruirSubTotales();
             miDocumento.DescuentosRecargos = ConstruirDescuentosRecargos();
@@ -96,7 +97,7 @@ namespace DRAVADEX.AutoGeneradorDTE
                 string[] linea4 = multiLinea[3].Trim().Split('|');
 
                 //Identificacion
-                identificacion.TipoDTE = (SelnoLix.DTE.Engine.Enum.TipoDTE.DTEType)Convert.ToInt16(linea1[0]);
+                identificacion.TipoDTE = (ChileSystems.DTE.Engine.Enum.TipoDTE.DTEType)Convert.ToInt16(linea1[0]);
                 identificacion.Folio = Convert.ToInt32(linea1[1]);
                 identificacion.FechaEmision = DateTime.Parse(linea1[2]);
                 identificacion.IndicadorServicio = (IndicadorServicio.IndicadorServicioEnum)Utilidades.ConStr<Int16>(linea1[3]);
@@ -375,20 +376,20 @@ namespace DRAVADEX.AutoGeneradorDTE
         /// Maps "D" to a discount and "R" to a surcharge; anything else gives NotSet. The input was
         /// upper-cased beforehand, but surrounding spaces are not trimmed.
         /// </summary>
-        private SelnoLix.DTE.Engine.Enum.TipoMovimiento.TipoMovimientoEnum ObtenerTipoMovimiento(string simbolo)
+        private ChileSystems.DTE.Engine.Enum.TipoMovimiento.TipoMovimientoEnum ObtenerTipoMovimiento(string simbolo)
         {
-            SelnoLix.DTE.Engine.Enum.TipoMovimiento.TipoMovimientoEnum tm;
+            ChileSystems.DTE.Engine.Enum.TipoMovimiento.TipoMovimientoEnum tm;
 
             switch (simbolo)
             {
                 case "D":
-                    tm = SelnoLix.DTE.Engine.Enum.TipoMovimiento.TipoMovimientoEnum.Descuento;
+                    tm = ChileSystems.DTE.Engine.Enum.TipoMovimiento.TipoMovimientoEnum.Descuento;
                     break;
                 case "R":
-                    tm = SelnoLix.DTE.Engine.Enum.TipoMovimiento.TipoMovimientoEnum.Recargo;
+                    tm = ChileSystems.DTE.Engine.Enum.TipoMovimiento.TipoMovimientoEnum.Recargo;
                     break;
                 default:
-                    tm = SelnoLix.DTE.Engine.Enum.TipoMovimiento.TipoMovimientoEnum.NotSet;
+                    tm = ChileSystems.DTE.Engine.Enum.TipoMovimiento.TipoMovimientoEnum.NotSet;
                     break;
             }
 
@@ -399,20 +400,20 @@ namespace DRAVADEX.AutoGeneradorDTE
         /// Maps "$" to an amount in pesos and "%" to a percentage; any other symbol, including one
         /// with spaces, gives NotSet.
         /// </summary>
-        private SelnoLix.DTE.Engine.Enum.ExpresionDinero.ExpresionDineroEnum ObtenerTipoValor(string simbolo)
+        private ChileSystems.DTE.Engine.Enum.ExpresionDinero.ExpresionDineroEnum ObtenerTipoValor(string simbolo)
         {
-            SelnoLix.DTE.Engine.Enum.ExpresionDinero.ExpresionDineroEnum tv;
+            ChileSystems.DTE.Engine.Enum.ExpresionDinero.ExpresionDineroEnum tv;
 
             switch (simbolo)
             {
                 case "$":
-                    tv = SelnoLix.DTE.Engine.Enum.ExpresionDinero.ExpresionDineroEnum.Pesos;
+                    tv = ChileSystems.DTE.Engine.Enum.ExpresionDinero.ExpresionDineroEnum.Pesos;
                     break;
                 case "%":
-                    tv = SelnoLix.DTE.Engine.Enum.ExpresionDinero.ExpresionDineroEnum.Porcentaje;
+                    tv = ChileSystems.DTE.Engine.Enum.ExpresionDinero.ExpresionDineroEnum.Porcentaje;
                     break;
                 default:
-                    tv = SelnoLix.DTE.Engine.Enum.ExpresionDinero.ExpresionDineroEnum.NotSet;
+                    tv = ChileSystems.DTE.Engine.Enum.ExpresionDinero.ExpresionDineroEnum.NotSet;
                     break;
             }
 

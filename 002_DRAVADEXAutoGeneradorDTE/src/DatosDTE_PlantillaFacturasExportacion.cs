@@ -2,10 +2,10 @@ using System;
 using System.Collections.Generic;
 using ChileSystems.DTE.Engine;
 using ChileSystems.DTE.Engine.Documento;
-using ChileSystems.DTE.Engine.Enum.TipoDTE;
-using ChileSystems.DTE.Engine.Enum.TipoDespacho;
-using ChileSystems.DTE.Engine.Enum.FormaPago;
-using ChileSystems.DTE.Engine.Enum.TipoReferencia;
+using static ChileSystems.DTE.Engine.Enum.TipoDTE;
+using static ChileSystems.DTE.Engine.Enum.TipoDespacho;
+using static ChileSystems.DTE.Engine.Enum.FormaPago;
+using static ChileSystems.DTE.Engine.Enum.TipoReferencia;
 
 using AutoGeneradorDTE = DRAVADEX.AutoGeneradorDTE;
 
