@@ -1,4 +1,3 @@
-using System;
 using System.Collections.Generic;
 using ChileSystems.DTE.Engine.Documento;
 
@@ -29,15 +28,5 @@ namespace DRAVADEX.Documento
         public string UnidadMedida { get; set; }
         public double Precio { get; set; }
         public double MontoItem { get; set; }
-    }
-
-    /// <summary>
-    /// Datos de la empresa emisora para la carátula del envío.
-    /// </summary>
-    public class Empresa
-    {
-        public string Rut_DV { get; set; }
-        public DateTime FechaResolucion { get; set; }
-        public int NumeroResolucion { get; set; }
     }
 }
