@@ -53,9 +53,8 @@ Public Class ServidorSql
                 Dim hilo As New Thread(Sub() Atender(cliente)) With {.IsBackground = True}
                 hilo.Start()
             Loop
-        Catch ex As SocketException
-            ' Detener cierra la escucha.
-        Catch ex As ObjectDisposedException
+        Catch ex As Exception
+            ' Detener cierra la escucha y termina este ciclo.
         End Try
     End Sub
 
@@ -84,8 +83,8 @@ Public Class ServidorSql
                     Enviar(flujo, respuesta.ToArray())
                     datos = LeerMensaje(flujo, tipo)
                 End While
-            Catch ex As IOException
-                ' El cliente cerró la conexión.
+            Catch ex As Exception
+                ' El cliente cerró la conexión o mandó algo que este sustituto no entiende.
             End Try
         End Using
     End Sub
