@@ -14,7 +14,6 @@ Public Class ServidorSql
     Private Const DONE_MORE As Integer = &H1
     Private Const DONE_ERROR As Integer = &H2
     Private Const DONE_COUNT As Integer = &H10
-    Private Const DONE_ATTN As Integer = &H20
     ' SQL_Latin1_General_CP1_CI_AS
     Private Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
     Private Shared ReadOnly PalabrasSinFilas As String() = {"INSERT", "UPDATE", "DELETE", "IF", "BEGIN", "SET", "DECLARE", "USE", "WHILE", "PRINT", "TRUNCATE", "MERGE", "COMMIT", "ROLLBACK", "CREATE", "ALTER", "DROP"}
@@ -75,8 +74,6 @@ Public Class ServidorSql
                             Ejecutar(Encoding.Unicode.GetString(datos, BitConverter.ToInt32(datos, 0), datos.Length - BitConverter.ToInt32(datos, 0)), respuesta)
                         Case &H3
                             Ejecutar(LeerRpc(datos), respuesta)
-                        Case &H6
-                            EscribirDone(respuesta, DONE_ATTN, 0, 0)
                         Case Else
                             EscribirDone(respuesta, 0, 0, 0)
                     End Select
@@ -177,41 +174,28 @@ Public Class ServidorSql
     End Sub
 
     ''' <summary>
-    ''' Texto de una llamada RPC: la sentencia de sp_executesql con cada @nombre reemplazado por su
-    ''' valor, o el procedimiento con sus valores.
+    ''' Texto de una llamada RPC a sp_executesql (lo que manda SqlClient por un texto con parámetros):
+    ''' la sentencia con cada @nombre reemplazado por su valor.
     ''' </summary>
     Private Function LeerRpc(ByVal datos As Byte()) As String
+        ' Se saltan los encabezados, el nombre o número del procedimiento y sus opciones.
         Dim pos As Integer = BitConverter.ToInt32(datos, 0)
-        Dim largo As Integer = BitConverter.ToUInt16(datos, pos)
-        pos += 2
-        Dim procedimiento As String
-        If largo = &HFFFF Then
-            procedimiento = If(BitConverter.ToUInt16(datos, pos) = 10, "sp_executesql", "")
-            pos += 2
-        Else
-            procedimiento = Encoding.Unicode.GetString(datos, pos, largo * 2)
-            pos += largo * 2
-        End If
-        pos += 2
+        pos += If(BitConverter.ToUInt16(datos, pos) = &HFFFF, 4, 2 + BitConverter.ToUInt16(datos, pos) * 2) + 2
 
         Dim nombres As New List(Of String)
         Dim valores As New List(Of Object)
-        While pos < datos.Length AndAlso datos(pos) <> &H80 AndAlso datos(pos) <> &HFF
+        While pos < datos.Length
             Dim caracteres As Integer = datos(pos)
             nombres.Add(Encoding.Unicode.GetString(datos, pos + 1, caracteres * 2))
             pos += 1 + caracteres * 2 + 1
             valores.Add(LeerValor(datos, pos))
         End While
 
-        If Not procedimiento.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
-            Return procedimiento & " " & String.Join(",", valores.Select(AddressOf Literal))
-        End If
         ' El primero es la sentencia y el segundo la declaración de los parámetros.
         Dim texto As String = CStr(valores(0))
         For i As Integer = 2 To nombres.Count - 1
-            Dim nombre As String = nombres(i)
             Dim valor As String = Literal(valores(i))
-            texto = Regex.Replace(texto, "(?<![@\w])" & Regex.Escape(nombre) & "(?!\w)", Function(x) valor, RegexOptions.IgnoreCase)
+            texto = Regex.Replace(texto, "(?<![@\w])" & Regex.Escape(nombres(i)) & "(?!\w)", Function(x) valor, RegexOptions.IgnoreCase)
         Next
         Return texto
     End Function
@@ -220,48 +204,23 @@ Public Class ServidorSql
         Dim tipo As Byte = datos(pos)
         pos += 1
         Select Case tipo
-            Case &H26, &H68, &H6D ' INTN, BITN, FLTN
+            Case &H26 ' INTN
                 Dim largo As Integer = datos(pos + 1)
-                pos += 2
-                Dim valor As Object = Nothing
+                pos += 2 + largo
                 Select Case largo
-                    Case 1
-                        valor = CInt(datos(pos))
-                    Case 2
-                        valor = BitConverter.ToInt16(datos, pos)
                     Case 4
-                        valor = If(tipo = &H6D, CObj(BitConverter.ToSingle(datos, pos)), BitConverter.ToInt32(datos, pos))
+                        Return BitConverter.ToInt32(datos, pos - 4)
                     Case 8
-                        valor = If(tipo = &H6D, CObj(BitConverter.ToDouble(datos, pos)), BitConverter.ToInt64(datos, pos))
+                        Return BitConverter.ToInt64(datos, pos - 8)
                 End Select
-                pos += largo
-                Return valor
-            Case &HE7, &HEF, &HA7, &HAF ' NVARCHAR, NCHAR, VARCHAR, CHAR
-                Dim maximo As Integer = BitConverter.ToUInt16(datos, pos)
+                Return Nothing
+            Case &HE7 ' NVARCHAR
                 pos += 2 + 5
-                Dim bytes As New MemoryStream
-                If maximo = &HFFFF Then
-                    ' Valor PLP: largo total y luego trozos hasta uno de largo 0.
-                    If BitConverter.ToUInt64(datos, pos) = UInt64.MaxValue Then
-                        pos += 8
-                        Return Nothing
-                    End If
-                    pos += 8
-                    Dim trozo As Integer = BitConverter.ToInt32(datos, pos)
-                    While trozo > 0
-                        bytes.Write(datos, pos + 4, trozo)
-                        pos += 4 + trozo
-                        trozo = BitConverter.ToInt32(datos, pos)
-                    End While
-                    pos += 4
-                Else
-                    Dim largo As Integer = BitConverter.ToUInt16(datos, pos)
-                    pos += 2
-                    If largo = &HFFFF Then Return Nothing
-                    bytes.Write(datos, pos, largo)
-                    pos += largo
-                End If
-                Return If(tipo = &HE7 OrElse tipo = &HEF, Encoding.Unicode, Encoding.GetEncoding(1252)).GetString(bytes.ToArray())
+                Dim largo As Integer = BitConverter.ToUInt16(datos, pos)
+                pos += 2
+                If largo = &HFFFF Then Return Nothing
+                pos += largo
+                Return Encoding.Unicode.GetString(datos, pos - largo, largo)
             Case Else
                 Throw New NotSupportedException("Tipo de parámetro TDS no soportado: 0x" & tipo.ToString("X2"))
         End Select
