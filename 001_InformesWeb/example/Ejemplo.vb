@@ -1,6 +1,6 @@
 ''' <summary>
-''' Ejemplo de InformesWeb: apunta la conexión de la biblioteca al servidor de su configuración,
-''' corre el informe nombrado en la línea de comandos e imprime cada tabla del DataSet.
+''' Ejemplo de InformesWeb: la biblioteca toma la conexión Desarrollo de su configuración; el
+''' ejemplo corre el informe nombrado en la línea de comandos e imprime cada tabla del DataSet.
 ''' Uso: InformesWebEjemplo.exe [ClsRendInformes.]Ds_Metodo [numRendicion]
 ''' </summary>
 Module Ejemplo
@@ -9,7 +9,6 @@ Module Ejemplo
             Console.WriteLine("Uso: InformesWebEjemplo.exe [ClsRendInformes.]Ds_Metodo [numRendicion]")
             Environment.Exit(2)
         End If
-        cnxDesarrollo = ConfigurationManager.ConnectionStrings("Desarrollo").ConnectionString
         rutempresa = ConfigurationManager.AppSettings("RutEmpresa")
 
         Dim metodo As String = args(0)

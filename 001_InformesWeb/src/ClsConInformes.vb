@@ -44,11 +44,12 @@ Public Class ClsConInformes
             ' Drops @rutEmpresa so the next command text runs with no leftover parameter.
             da.SelectCommand.Parameters.Clear()
 
-            ' The text comes out as "SP_web_informeRendicion 0,0".
+            ' The text comes out as "SP_web_informeRendicion 0,@numRendicion".
             SQL = "SP_web_informeRendicion " & tipo      'Lectura
-            SQL = SQL & "," & 0               'Rut Empleado
+            SQL = SQL & ",@numRendicion"     'Numero de rendicion
 
             da.SelectCommand.CommandText = SQL
+            da.SelectCommand.Parameters.AddWithValue("@numRendicion", numRendicion)
             ' When a procedure returns several result sets, Fill names them rendicion, rendicion1,
             ' rendicion2 and so on. The renames below depend on exactly four coming back. With
             ' fewer, Tables(4) throws.

@@ -37,9 +37,10 @@ Public Class ClsRendInformes
             da.SelectCommand.Parameters.Clear()
 
             SQL = "SP_web_informeRendicion " & tipo      'Lectura
-            SQL = SQL & "," & 0               'Rut Empleado
+            SQL = SQL & ",@numRendicion"     'Numero de rendicion
 
             da.SelectCommand.CommandText = SQL
+            da.SelectCommand.Parameters.AddWithValue("@numRendicion", numRendicion)
             ' The procedure's result sets come back as rendicion, rendicion1 and so on. The
             ' renames below need four of them.
             da.Fill(ds, "rendicion")

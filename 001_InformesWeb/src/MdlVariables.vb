@@ -10,9 +10,11 @@ Imports System.Data
 ''' check, check digit and message box helpers.
 ''' </summary>
 Public Module MdlVariables
-    Public cnxFacturas As String = "Data Source = factura.example,5001 ;Initial Catalog= facturas;Persist Security Info=True;User ID= sa; Password= <password>;Connect Timeout=40;Asynchronous Processing=true;Asynchronous Processing=true"
-    Public cnxAdmin As String = "Data Source = admin.example,57209 ;Initial Catalog= Maestros;Persist Security Info=True;User ID= sa; Password= <password>;Connect Timeout=40;Asynchronous Processing=true;Asynchronous Processing=true"
-    Public cnxDesarrollo As String = "Data Source = desarrollo.example,49172 ;Initial Catalog= PELDAREX_11111111;Persist Security Info=True;User ID= sa; Password= <password>;Connect Timeout=40;Asynchronous Processing=true;Asynchronous Processing=true"
+    ' The connection strings come from the configuration of the program that uses the library
+    ' (connectionStrings Facturas, Admin and Desarrollo); without it they stay Nothing.
+    Public cnxFacturas As String = ConfigurationManager.ConnectionStrings("Facturas")?.ConnectionString
+    Public cnxAdmin As String = ConfigurationManager.ConnectionStrings("Admin")?.ConnectionString
+    Public cnxDesarrollo As String = ConfigurationManager.ConnectionStrings("Desarrollo")?.ConnectionString
 
     Public perfil As String
     Public login_id As String
@@ -316,7 +318,7 @@ Public Module MdlVariables
     Public Sub Log(ByVal sPathName As String, ByVal sMsg As String, Optional ByVal sMsg2 As String = Nothing, Optional ByVal MostrarMsgBox As Boolean = False, Optional ByVal TipoDeMsgBox As MessageBoxIcon = MessageBoxIcon.Asterisk, Optional ByVal titulo As String = "Cuadro de Mensaje", Optional info_error As Boolean = True)
         ErrorLog(sPathName, sMsg, sMsg2)
         If MostrarMsgBox = True Then
-            MessageBoxEx.Show(sMsg, titulo, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBoxEx.Show(sMsg, titulo, MessageBoxButtons.OK, TipoDeMsgBox)
         End If
         If informar_errores = True And info_error = True Then
             System.Windows.Forms.Application.DoEvents()
@@ -340,7 +342,7 @@ Public Module MdlVariables
             'SI NO EXISTE EL ARCHIVO CREAS CON LOS DATOS DEL SISTEMA ,Y EQUIPO 
             If Not File.Exists(sErrorFileCompletePath) Then
                 'datos del equipo
-                sErrMsg2 = vbCrLf & _
+                sErrMsg2 = sErrMsg2 & vbCrLf & _
                         Space(24) & "SISTEMA: " & Application.ProductName & " Version: " & Application.ProductVersion
                 sErrMsg2 += vbCrLf & _
                     Space(24) & "SERVIDOR :" & mi_Servidor
@@ -444,6 +446,7 @@ Public Module MdlVariables
         ' console.
         opStatus = DOSProgram.StandardOutput.ReadToEnd
         Console.WriteLine(opStatus)
+        DOSProgram.Dispose()
     End Sub
     Public Function ObtenerToken() As Boolean
         Dim ssql As String = ""
@@ -457,22 +460,23 @@ Public Module MdlVariables
 
 
             ssql = "SELECT token FROM PELDAREX.DBO.ObusToken WHERE usuario = @usuario AND contrato = " & IdContrato
-            Dim Sqlconn As SqlConnection = New SqlConnection(strcn)
-            Sqlconn.Open()
+            Using Sqlconn As SqlConnection = New SqlConnection(strcn)
+                Sqlconn.Open()
 
-            Dim reader As SqlDataReader
-            Dim cmd As New SqlCommand(ssql, Sqlconn)
-            cmd.Parameters.AddWithValue("@usuario", If(login_id, ""))
-            reader = cmd.ExecuteReader
-            cmd.Dispose()
+                Dim reader As SqlDataReader
+                Dim cmd As New SqlCommand(ssql, Sqlconn)
+                cmd.Parameters.AddWithValue("@usuario", If(login_id, ""))
+                reader = cmd.ExecuteReader
+                cmd.Dispose()
 
-            If reader.Read = True Then
-                ' If no row matches, token keeps its previous value and the function still returns
-                ' True.
-                token = reader("token")
-            End If
+                If reader.Read = True Then
+                    ' If no row matches, token keeps its previous value and the function still returns
+                    ' True.
+                    token = reader("token")
+                End If
 
-            Sqlconn.Close()
+                Sqlconn.Close()
+            End Using
 
             Return True
         Catch ex As Exception

@@ -57,7 +57,7 @@ Public Class MdlVariablesPruebas
         Assert.Contains("SERVIDOR :servidor-prueba", primero)
         Assert.Contains("PC Name: " & My.Computer.Name, primero)
         Assert.Contains("RAM: " & GetMemoriaRam(), primero)
-        Assert.DoesNotContain("detalle", primero)
+        Assert.Contains(Space(24) & "detalle" & vbCrLf, primero)
 
         ErrorLog(carpeta, "segundo mensaje", "otro detalle")
         Dim nuevas As String = File.ReadAllText(archivo).Substring(primero.Length)
