@@ -168,9 +168,7 @@ namespace DRAVADEX.AutoGeneradorDTE
                         continue;
 
                     // A tax counts only when its type code is non-zero and its amount is positive.
-                    // The amount is parsed as Int16 here, so a value beyond that range fails even
-                    // though it is stored as Int32.
-                    if (Utilidades.ConStr<Int16>(l[9]) != 0 && Utilidades.ConStr<Int16>(l[11]) > 0)
+                    if (Utilidades.ConStr<Int16>(l[9]) != 0 && Utilidades.ConStr<Int32>(l[11]) > 0)
                     {
                         ImpuestosRetenciones i = new ImpuestosRetenciones();
                         i.TipoImpuesto = (TipoImpuesto.TipoImpuestoEnum)Convert.ToInt32(l[9]);
@@ -314,7 +312,7 @@ namespace DRAVADEX.AutoGeneradorDTE
                     if (l.Length < 8)
                         continue;
 
-                    if (Utilidades.ConStr<Int16>(l[9]) != 0 && Utilidades.ConStr<Int16>(l[11]) > 0)
+                    if (Utilidades.ConStr<Int16>(l[9]) != 0 && Utilidades.ConStr<Int32>(l[11]) > 0)
                     {
                         SubTotal s = new SubTotal();
                         s.NumeroSubTotal = correlativoSubtotales++;

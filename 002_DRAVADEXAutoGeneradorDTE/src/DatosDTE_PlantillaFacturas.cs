@@ -256,10 +256,9 @@ namespace DRAVADEX.AutoGeneradorDTE
                 foreach (string linea in LineasDetalle)
                 {
                     string[] aux = linea.Trim().Split('|');
-                    // Lines with fewer than 14 fields are skipped without error. Anything that
-                    // fails after this point, including a missing field, becomes
-                    // ErrorCargarDocumento through the catch.
-                    if (aux.Length < 14)
+                    // Lines with fewer than 16 fields are skipped without error. Anything that
+                    // fails after this point becomes ErrorCargarDocumento through the catch.
+                    if (aux.Length < 16)
                         continue;
 
                     Detalle d = new Detalle();

@@ -149,9 +149,8 @@ namespace DRAVADEX.AutoGeneradorDTE
 
             XmlDocument paquetexml = Paquete.Firmar(miCertificado.Certificado);
 
-            // This validates the file at dteEmpaquetado from an earlier call, not the in-memory
-            // paquetexml. It throws if no file-based packaging has run on this instance yet.
-            ChileSystems.DTE.Engine.XML.XmlHandler.Validar(dteEmpaquetado.LocalPath, Security.Firma.Firma.TipoXML.EnvioBoleta, ChileSystems.DTE.Engine.XML.Schemas.EnvioBoleta, out log);
+            // The in-memory signed envelope is validated; the messages stay only in the log field.
+            ChileSystems.DTE.Engine.XML.XmlHandler.Validar(paquetexml, Security.Firma.Firma.TipoXML.EnvioBoleta, ChileSystems.DTE.Engine.XML.Schemas.EnvioBoleta, out log);
 
 
             using (MemoryStream ms = new MemoryStream())

@@ -64,25 +64,22 @@ namespace DRAVADEX.AutoGeneradorDTE.Tests
         }
 
         [Fact]
-        public void UnaBoleta_DesdeArchivoYDesdeTexto()
+        public void UnaBoleta_DesdeTextoYDesdeArchivo()
         {
             EmpaquetadorBoletas empaquetador = NuevoEmpaquetador();
-            string xml = BoletaXml("boleta2.txt");
-            // Sin un empaquetado desde archivo antes, el de texto no tiene archivo que validar.
-            Assert.Throws<NullReferenceException>(() => empaquetador.EmpaquetarBoleta(xml));
-
-            bool valido;
-            Uri sobre = empaquetador.EmpaquetarBoleta(BoletaArchivo("boleta1.txt"), out valido);
-            Assert.True(valido);
-            Assert.Equal("EnvioBoleta_E39501.xml", Path.GetFileName(sobre.LocalPath));
-
-            XDocument enMemoria = empaquetador.EmpaquetarBoleta(xml);
+            // El de texto valida su propio sobre en memoria, sin un empaquetado desde archivo antes.
+            XDocument enMemoria = empaquetador.EmpaquetarBoleta(BoletaXml("boleta2.txt"));
             Assert.Equal("E41502", (string)enMemoria.Root.Element("SetDTE").Attribute("ID"));
             XmlDocument firmado = new XmlDocument { PreserveWhitespace = true };
             firmado.LoadXml(enMemoria.ToString(SaveOptions.DisableFormatting));
             SignedXml firma = new SignedXml(firmado);
             firma.LoadXml((XmlElement)firmado.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl)[0]);
             Assert.True(firma.CheckSignature());
+
+            bool valido;
+            Uri sobre = empaquetador.EmpaquetarBoleta(BoletaArchivo("boleta1.txt"), out valido);
+            Assert.True(valido);
+            Assert.Equal("EnvioBoleta_E39501.xml", Path.GetFileName(sobre.LocalPath));
         }
 
         [Fact]

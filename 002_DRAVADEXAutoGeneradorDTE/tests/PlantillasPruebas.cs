@@ -74,6 +74,16 @@ namespace DRAVADEX.AutoGeneradorDTE.Tests
             Assert.Equal(100, descuento.Valor);
         }
 
+        [Fact]
+        public void Boleta_ImpuestoAdicionalSobre32767()
+        {
+            string datos = Plantilla("boleta1.txt").Replace("|27|10|100}", "|27|10|40000}");
+            var documento = new DatosDTE_PlantillaBoletas(datos).ObtenerDocumento();
+
+            Assert.Equal(40050, Assert.Single(documento.Encabezado.Totales.ImpuestosRetenciones).MontoImpuesto);
+            Assert.Equal(new[] { 40000, 50 }, documento.SubTotales.Select(s => s.ImpuestoAdicional));
+        }
+
         [Theory]
         [InlineData("41|501", "BE_501")]
         [InlineData("35|501", null)]

@@ -107,15 +107,22 @@ namespace ChileSystems.DTE.Engine.XML
         }
 
         /// <summary>
-        /// Valida el archivo contra el esquema y revisa su firma (la última del documento, la del
-        /// sobre). Lo que encuentra queda en log; es verdadero sólo si las dos cosas se cumplen.
+        /// Valida el archivo como el documento que contiene.
         /// </summary>
         public static bool Validar(string archivo, DRAVADEX.Security.Firma.Firma.TipoXML tipo, string esquema, out string log)
         {
-            StringBuilder mensajes = new StringBuilder();
             XmlDocument documento = new XmlDocument { PreserveWhitespace = true };
             documento.Load(archivo);
+            return Validar(documento, tipo, esquema, out log);
+        }
 
+        /// <summary>
+        /// Valida el documento contra el esquema y revisa su firma (la última del documento, la del
+        /// sobre). Lo que encuentra queda en log; es verdadero sólo si las dos cosas se cumplen.
+        /// </summary>
+        public static bool Validar(XmlDocument documento, DRAVADEX.Security.Firma.Firma.TipoXML tipo, string esquema, out string log)
+        {
+            StringBuilder mensajes = new StringBuilder();
             bool firmaValida = false;
             XmlNodeList firmas = documento.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl);
             if (firmas.Count == 0)
