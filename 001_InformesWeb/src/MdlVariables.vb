@@ -263,15 +263,14 @@ Public Module MdlVariables
     ''' <param name="Rut">Rut a verificar</param>
     Public Function dv(ByVal Rut As String) As String
         Try
-            Dim Rut2 As Integer
+            Dim LargoRut As Integer
             Dim Suma As Integer
-            Dim Muliplicador As String
-            Dim Rut1 As String
+            Dim Multiplicador As String
+            Dim Digito As String
             Dim Resto As Integer
-            Dim Resultado As String
             Dim Calculo As String
-            Dim Diff As String
-            Dim Mulmul As String
+            Dim LargoMultiplicador As Integer
+            Dim Factor As String
             Rut = Rut.Trim
             Rut = Rut.Replace(".", "")
             ' Empty, zero or non-numeric input leaves the function with Nothing, not a digit.
@@ -285,16 +284,16 @@ Public Module MdlVariables
             Else
                 Exit Function
             End If
-            Muliplicador = "765432765432"
-            Rut2 = Rut.Length
-            Diff = Muliplicador.Length
+            Multiplicador = "765432765432"
+            LargoRut = Rut.Length
+            LargoMultiplicador = Multiplicador.Length
             Suma = 0
             ' Digits are paired from the right with the weights 2,3,4,5,6,7 repeating; more than
             ' 12 digits makes the Substring index negative and the Catch runs.
-            For i As Integer = 1 To Rut2
-                Rut1 = Rut.Substring(Rut2 - i, 1)
-                Mulmul = Muliplicador.Substring(Diff - i, 1)
-                Suma += CInt(Rut1) * CInt(Mulmul)
+            For i As Integer = 1 To LargoRut
+                Digito = Rut.Substring(LargoRut - i, 1)
+                Factor = Multiplicador.Substring(LargoMultiplicador - i, 1)
+                Suma += CInt(Digito) * CInt(Factor)
             Next
             ' Mod binds tighter than subtraction, so Resto is always 1 to 11. Example: 12345678
             ' gives Suma 138, 138 Mod 11 = 6, Resto 5, check digit "5".
@@ -307,11 +306,10 @@ Public Module MdlVariables
                 Case Else
                     Calculo = Resto
             End Select
-            Resultado = Calculo
-            Return Resultado
+            Return Calculo
         Catch exc As Exception
             ' Any exception returns "0", which is also a valid check digit.
-            Return 0
+            Return "0"
         End Try
     End Function
 
