@@ -330,12 +330,12 @@ Public Module MdlVariables
             If Not System.IO.Directory.Exists(sPathName) Then
                 System.IO.Directory.CreateDirectory(sPathName)
             End If
-            sErrorTime = Date.Now.ToShortDateString.ToString.Replace("/", "")
-            sLogFormat = Date.Now.ToShortDateString.ToString.Replace("-", "/") & " " & Date.Now.ToLongTimeString.ToString & " ==> "
+            sErrorTime = Date.Now.ToShortDateString.Replace("/", "")
+            sLogFormat = Date.Now.ToShortDateString.Replace("-", "/") & " " & Date.Now.ToLongTimeString & " ==> "
             Dim sLogName As String
             Dim sPrefijo As String = "Finanzas_Log_"
             'CREAR ARCHIVO DIARIO 
-            sLogName = sPrefijo & Date.Now.ToShortDateString.ToString.Replace("/", "-") & ".log"
+            sLogName = sPrefijo & Date.Now.ToShortDateString.Replace("/", "-") & ".log"
             Dim sErrorFileCompletePath As String = System.IO.Path.Combine(sPathName, sLogName)
             'SI NO EXISTE EL ARCHIVO CREAS CON LOS DATOS DEL SISTEMA ,Y EQUIPO 
             If Not File.Exists(sErrorFileCompletePath) Then
@@ -345,7 +345,7 @@ Public Module MdlVariables
                 sErrMsg2 += vbCrLf & _
                     Space(24) & "SERVIDOR :" & mi_Servidor
                 sErrMsg2 += vbCrLf & _
-                   Space(24) & "SISTEMA OPERATIVO:" & My.Computer.Info.OSFullName.ToString & IIf(IntPtr.Size = 8, " 64 Bits", " 32 Bits").ToString
+                   Space(24) & "SISTEMA OPERATIVO:" & My.Computer.Info.OSFullName & IIf(IntPtr.Size = 8, " 64 Bits", " 32 Bits").ToString
                 sErrMsg2 += vbCrLf & _
                    Space(24) & "RAM: " & GetMemoriaRam()
                 sErrMsg2 += vbCrLf & _
@@ -359,9 +359,9 @@ Public Module MdlVariables
                 sErrMsg2 += vbCrLf & _
                Space(24) & "DIRECTORIO INSTALACIÓN: " & My.Application.Info.DirectoryPath
                 sErrMsg2 += vbCrLf & _
-              Space(24) & "CARGA INICIAL: " & IIf(carga_inicial = "1", "Activada", "Desactivada").ToString
+              Space(24) & "CARGA INICIAL: " & IIf(carga_inicial = 1, "Activada", "Desactivada").ToString
                 sErrMsg2 += vbCrLf & _
-             Space(24) & "SENSOR BD : " & IIf(carga_sensor = "1", "Activado", "Desactivado").ToString
+             Space(24) & "SENSOR BD : " & IIf(carga_sensor = 1, "Activado", "Desactivado").ToString
 
             End If
 
@@ -391,20 +391,20 @@ Public Module MdlVariables
     End Sub
 
     Public Function GetMemoriaRam() As String
-        Dim y As String = My.Computer.Info.TotalPhysicalMemory
-        ' y is a String, so each comparison converts it to a number. Example: 8589934592 bytes is
-        ' at least 1000000000 and divides to 8, shown as "8.00 GB".
-        If y >= 0 And y <= 999.999D Then
-            y = Format(Convert.ToInt32(y), "###,###,###,###,##0 bytes")
-        ElseIf y >= 1000 And y <= 999999.999D Then
-            y = Format(Convert.ToInt32(y / 1024), "###,###,###,##0 KB")
-        ElseIf y >= 1000000 And y <= 999999999.999D Then
-            y = Format(Convert.ToInt32((y / 1024) / 1024), "###,###,##0 MB")
-        ElseIf y >= 1000000000 Then
+        Dim memoria As String = My.Computer.Info.TotalPhysicalMemory
+        ' memoria is a String, so each comparison converts it to a number. Example: 8589934592 bytes
+        ' is at least 1000000000 and divides to 8, shown as "8.00 GB".
+        If memoria >= 0 And memoria <= 999.999D Then
+            memoria = Format(Convert.ToInt32(memoria), "###,###,###,###,##0 bytes")
+        ElseIf memoria >= 1000 And memoria <= 999999.999D Then
+            memoria = Format(Convert.ToInt32(memoria / 1024), "###,###,###,##0 KB")
+        ElseIf memoria >= 1000000 And memoria <= 999999999.999D Then
+            memoria = Format(Convert.ToInt32((memoria / 1024) / 1024), "###,###,##0 MB")
+        ElseIf memoria >= 1000000000 Then
             ' Convert.ToInt32 rounds to a whole number first, so the GB value always ends in .00.
-            y = Format(Convert.ToInt32(((y / 1024) / 1024) / 1024), "#,###.00 GB")
+            memoria = Format(Convert.ToInt32(((memoria / 1024) / 1024) / 1024), "#,###.00 GB")
         End If
-        Return y
+        Return memoria
     End Function
     Public Sub Error_Msgbox(ByVal mensaje As String, Optional titulo As String = "Error")
         MessageBoxEx.Show(mensaje, titulo, MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -451,7 +451,7 @@ Public Module MdlVariables
         Try
 
 
-            Dim strcn As Object
+            Dim strcn As String
             ' Like ConexionOK, this uses the Master connection from mi_Servidor, usuario and pass,
             ' not StrCon.
             strcn = "Data Source=" & mi_Servidor & ";Initial Catalog=Master;Persist Security Info=False;User ID=" & usuario & ";Password=" & pass & ";Connect Timeout=5"
@@ -485,7 +485,7 @@ Public Module MdlVariables
     Public Function SoloNumeros(ByVal valor As Char) As Boolean
         ' Returns True for anything other than a digit, backspace (8) or Enter (13), so True means
         ' the key is to be rejected.
-        If InStr("0123456789", valor) = 0 And Asc(valor) <> 8 And Asc(valor) <> 13 Then
+        If InStr("0123456789", valor) = 0 And valor <> ControlChars.Back And valor <> ControlChars.Cr Then
             Return True
         Else
             Return False
@@ -496,8 +496,7 @@ Public Module MdlVariables
         ' The format groups with the current culture's separator and keeps at least two digits:
         ' 12345678 gives "12.345.678" under es-CL, and 5 gives "05". Non-numeric input throws.
         Dim siPuntos As String = String.Format("{0:0,0}", Integer.Parse(rutSinDv))
-        Dim final As String = siPuntos + "-" + dv
-        Return final
+        Return siPuntos + "-" + dv
     End Function
     Public Function AgregarCerosRut(ByVal rut As String) As String
         ' The input must contain "-", or _rutSplit(1) throws. Example: "1234567-8" becomes
