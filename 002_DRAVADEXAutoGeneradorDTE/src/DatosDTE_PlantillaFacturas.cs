@@ -181,9 +181,9 @@ namespace DRAVADEX.AutoGeneradorDTE
         /// Metodo que construye y retorna la lista de impuestos retenciones obtenidos de la linea de totales del encabezado. Retorna NULL sino se 
         /// encontraron datos
         /// </summary>
-        /// <param name="Linea4"></param>
+        /// <param name="Linea5"></param>
         /// <returns></returns>
-        private List<ImpuestosRetenciones> ListaImpuestosRetenciones(string[] Linea4)
+        private List<ImpuestosRetenciones> ListaImpuestosRetenciones(string[] Linea5)
         {
             // Callers must treat a null result as "no taxes or withholdings" rather than as an
             // empty list.
@@ -192,7 +192,7 @@ namespace DRAVADEX.AutoGeneradorDTE
             // A tax type of "0" marks an empty slot. Line 5 holds three type/rate/amount triples
             // at positions 4-6, 7-9 and 10-12. For example, "27|10|1500" in positions 4 to 6 adds
             // one entry. The result stays null when all three types are "0".
-            if (Linea4[4].Trim() != "0")
+            if (Linea5[4].Trim() != "0")
             {
                 if (Lista == null)
                 {
@@ -200,14 +200,14 @@ namespace DRAVADEX.AutoGeneradorDTE
                 }
               
                     ImpuestosRetenciones impuesto = new ImpuestosRetenciones();
-                    impuesto.TipoImpuesto = (TipoImpuesto.TipoImpuestoEnum)Utilidades.ConStr<Int16>(Linea4[4]);
-                    impuesto.TasaImpuesto = Utilidades.ConStr<Double>(Linea4[5]);
-                    impuesto.MontoImpuesto = Utilidades.ConStr<Int32>(Linea4[6]);
+                    impuesto.TipoImpuesto = (TipoImpuesto.TipoImpuestoEnum)Utilidades.ConStr<Int16>(Linea5[4]);
+                    impuesto.TasaImpuesto = Utilidades.ConStr<Double>(Linea5[5]);
+                    impuesto.MontoImpuesto = Utilidades.ConStr<Int32>(Linea5[6]);
 
                     Lista.Add(impuesto);
             }
 
-            if (Linea4[7].Trim() != "0")
+            if (Linea5[7].Trim() != "0")
             {
                 if (Lista == null)
                 {
@@ -215,14 +215,14 @@ namespace DRAVADEX.AutoGeneradorDTE
                 }
 
                 ImpuestosRetenciones impuesto = new ImpuestosRetenciones();
-                impuesto.TipoImpuesto = (TipoImpuesto.TipoImpuestoEnum)Utilidades.ConStr<Int16>(Linea4[7]);
-                impuesto.TasaImpuesto = Utilidades.ConStr<Double>(Linea4[8]);
-                impuesto.MontoImpuesto = Utilidades.ConStr<Int32>(Linea4[9]);
+                impuesto.TipoImpuesto = (TipoImpuesto.TipoImpuestoEnum)Utilidades.ConStr<Int16>(Linea5[7]);
+                impuesto.TasaImpuesto = Utilidades.ConStr<Double>(Linea5[8]);
+                impuesto.MontoImpuesto = Utilidades.ConStr<Int32>(Linea5[9]);
 
                 Lista.Add(impuesto);
             }
 
-            if (Linea4[10].Trim() != "0")
+            if (Linea5[10].Trim() != "0")
             {
                 if (Lista == null)
                 {
@@ -230,9 +230,9 @@ namespace DRAVADEX.AutoGeneradorDTE
                 }
 
                 ImpuestosRetenciones impuesto = new ImpuestosRetenciones();
-                impuesto.TipoImpuesto = (TipoImpuesto.TipoImpuestoEnum)Utilidades.ConStr<Int16>(Linea4[10]);
-                impuesto.TasaImpuesto = Utilidades.ConStr<Double>(Linea4[11]);
-                impuesto.MontoImpuesto = Utilidades.ConStr<Int32>(Linea4[12]);
+                impuesto.TipoImpuesto = (TipoImpuesto.TipoImpuestoEnum)Utilidades.ConStr<Int16>(Linea5[10]);
+                impuesto.TasaImpuesto = Utilidades.ConStr<Double>(Linea5[11]);
+                impuesto.MontoImpuesto = Utilidades.ConStr<Int32>(Linea5[12]);
 
                 Lista.Add(impuesto);
             }
@@ -466,9 +466,9 @@ namespace DRAVADEX.AutoGeneradorDTE
                     referencia.Numero = contador;
                     // TipoDocumento is limited to three characters. The cut happens before Trim,
                     // so leading spaces count. For example, "801X" becomes "801".
-                    if (lineaReferencia[0].ToString().Length > 3)//restricciÃ³n del SII del 3 cntenedor
-                        lineaReferencia[0] = lineaReferencia[0].ToString().Substring(0, 3);
-                    referencia.TipoDocumento = lineaReferencia[0].ToString().Trim();//restricciÃ³n del SII del 3 cntenedor
+                    if (lineaReferencia[0].Length > 3)//restricción del SII del 3 cntenedor
+                        lineaReferencia[0] = lineaReferencia[0].Substring(0, 3);
+                    referencia.TipoDocumento = lineaReferencia[0].Trim();//restricción del SII del 3 cntenedor
                     referencia.IndicadorGlobal = Utilidades.ConStr<Int32>(lineaReferencia[1]);
                     referencia.FolioReferencia = lineaReferencia[2].Trim();
                     referencia.RutReferencia = lineaReferencia[3].Trim();

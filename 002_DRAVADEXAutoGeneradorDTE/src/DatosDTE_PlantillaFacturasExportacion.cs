@@ -302,9 +302,9 @@ namespace DRAVADEX.AutoGeneradorDTE
 
                     // The document type is cut to at most three characters. For example, "8010"
                     // becomes "801".
-                    if (detalleReferencia[0].ToString().Length > 3)
-                       detalleReferencia[0] = detalleReferencia[0].ToString().Substring(0, 3); //tomamo hasta los 3 primeros caracteres
-                    auxReferencia.TipoDocumento = detalleReferencia[0].ToString() ;
+                    if (detalleReferencia[0].Length > 3)
+                       detalleReferencia[0] = detalleReferencia[0].Substring(0, 3); //tomamo hasta los 3 primeros caracteres
+                    auxReferencia.TipoDocumento = detalleReferencia[0] ;
                     auxReferencia.IndicadorGlobal = detalleReferencia[1].ConStr<int>();
                     auxReferencia.FolioReferencia = detalleReferencia[2];
                     auxReferencia.FechaDocumentoReferencia = detalleReferencia[3].ConStr<DateTime>();
