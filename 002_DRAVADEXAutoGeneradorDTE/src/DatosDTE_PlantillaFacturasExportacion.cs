@@ -7,8 +7,6 @@ using static ChileSystems.DTE.Engine.Enum.TipoDespacho;
 using static ChileSystems.DTE.Engine.Enum.FormaPago;
 using static ChileSystems.DTE.Engine.Enum.TipoReferencia;
 
-using AutoGeneradorDTE = DRAVADEX.AutoGeneradorDTE;
-
 using DRAVADEX.AutoGeneradorDTE.Excepciones;
 using DRAVADEX.Documento;
 
@@ -89,7 +87,7 @@ namespace DRAVADEX.AutoGeneradorDTE
             IdentificacionDTE identificacionDTE = new IdentificacionDTE();
             Emisor emisor = new Emisor();
             Receptor receptor = new Receptor();
-            Transporte aduana = new Transporte();
+            Transporte transporte = new Transporte();
             Totales totales = new Totales();
 
             try
@@ -98,19 +96,19 @@ namespace DRAVADEX.AutoGeneradorDTE
                 // addresses, email) is stored in upper case. Record 0 is identification, 1 is
                 // issuer, 2 is receiver.
                 string[] lineasSeccionEncabezado = this.datos[0].Trim().ToUpper().Split('}');
-                string[] encabezadoTES = lineasSeccionEncabezado[0].Trim().Split('|');
+                string[] encabezadoIdentificacion = lineasSeccionEncabezado[0].Trim().Split('|');
                 string[] encabezadoEmisor = lineasSeccionEncabezado[1].Trim().Split('|');
                 string[] encabezadoReceptor = lineasSeccionEncabezado[2].Trim().Split('|');
 
                 // Convert.ToInt16 and Convert.ToInt32 throw on bad input, and the catch below
                 // turns that into ErrorCargarDocumento.
-                identificacionDTE.TipoDTE = (ChileSystems.DTE.Engine.Enum.TipoDTE.DTEType)Convert.ToInt16(encabezadoTES[0]);
-                identificacionDTE.Folio = Convert.ToInt32(encabezadoTES[1]);
-                identificacionDTE.FechaEmision = DateTime.Parse(encabezadoTES[2]);
-                identificacionDTE.TipoDespacho = (TipoDespachoEnum)encabezadoTES[3].ConStr<short>();
-                identificacionDTE.IndicadorServicio = (ChileSystems.DTE.Engine.Enum.IndicadorServicio.IndicadorServicioEnum)encabezadoTES[4].ConStr<short>();
-                identificacionDTE.FormaPago = (FormaPagoEnum)encabezadoTES[5].ConStr<short>();
-                identificacionDTE.FechaVencimiento = encabezadoTES[6].ConStr<DateTime>();
+                identificacionDTE.TipoDTE = (ChileSystems.DTE.Engine.Enum.TipoDTE.DTEType)Convert.ToInt16(encabezadoIdentificacion[0]);
+                identificacionDTE.Folio = Convert.ToInt32(encabezadoIdentificacion[1]);
+                identificacionDTE.FechaEmision = DateTime.Parse(encabezadoIdentificacion[2]);
+                identificacionDTE.TipoDespacho = (TipoDespachoEnum)encabezadoIdentificacion[3].ConStr<short>();
+                identificacionDTE.IndicadorServicio = (ChileSystems.DTE.Engine.Enum.IndicadorServicio.IndicadorServicioEnum)encabezadoIdentificacion[4].ConStr<short>();
+                identificacionDTE.FormaPago = (FormaPagoEnum)encabezadoIdentificacion[5].ConStr<short>();
+                identificacionDTE.FechaVencimiento = encabezadoIdentificacion[6].ConStr<DateTime>();
 
                 // Dots are stripped from the RUT, so "76.123.456-7" becomes "76123456-7".
                 emisor.Rut = encabezadoEmisor[0].Replace(".", "");
@@ -144,36 +142,36 @@ namespace DRAVADEX.AutoGeneradorDTE
                 string[] aduanaPorteo = lineasSeccionAduana[0].Trim().Split('|');
                 string[] aduanaBultos = lineasSeccionAduana[1].Trim().Split('|');
 
-                aduana.Aduana = new Aduana();
+                transporte.Aduana = new Aduana();
 
-                aduana.Aduana.CodigoModalidadVenta = (DRAVADEX.Enum.CodigosAduana.ModalidadVenta)aduanaPorteo[0].ConStr<short>();
-                aduana.Aduana.CodigoClausulaVenta = (DRAVADEX.Enum.CodigosAduana.ClausulaCompraVenta)aduanaPorteo[1].ConStr<short>();
-                aduana.Aduana.TotalClausulaVenta = aduanaPorteo[2].ConStr<Double>();
-                aduana.Aduana.CodigoViaTransporte = (DRAVADEX.Enum.CodigosAduana.ViasdeTransporte)aduanaPorteo[3].ConStr<short>();
-                aduana.Aduana.NombreTransporte = aduanaPorteo[4];
-                aduana.Aduana.RutCompañiaTransporte = aduanaPorteo[5];
-                aduana.Aduana.NombreCompañiaTransporte = aduanaPorteo[6];
-                aduana.Aduana.CodigoPuertoEmbarque = (DRAVADEX.Enum.CodigosAduana.Puertos)aduanaPorteo[7].ConStr<short>();
-                aduana.Aduana.IdentificadorAdicionalPuertoEmbarque = aduanaPorteo[8];
-                aduana.Aduana.CodigoPuertoDesembarque = (DRAVADEX.Enum.CodigosAduana.Puertos)aduanaPorteo[9].ConStr<short>();
-                aduana.Aduana.IdentificadorAdicionalPuertoDesembarque = aduanaPorteo[10];
-                aduana.Aduana.Tara = aduanaPorteo[11].ConStr<int>();
-                aduana.Aduana.CodigoUnidadMedidaTara = (DRAVADEX.Enum.CodigosAduana.UnidadMedida)aduanaPorteo[12].ConStr<short>();
-                aduana.Aduana.PesoBruto = aduanaPorteo[13].ConStr<double>();
-                aduana.Aduana.CodigoUnidadPesoBruto = (DRAVADEX.Enum.CodigosAduana.UnidadMedida)aduanaPorteo[14].ConStr<short>();
-                aduana.Aduana.PesoNeto = aduanaPorteo[15].ConStr<double>();
-                aduana.Aduana.CodigoUnidadPesoNeto = (DRAVADEX.Enum.CodigosAduana.UnidadMedida)aduanaPorteo[16].ConStr<short>();
+                transporte.Aduana.CodigoModalidadVenta = (DRAVADEX.Enum.CodigosAduana.ModalidadVenta)aduanaPorteo[0].ConStr<short>();
+                transporte.Aduana.CodigoClausulaVenta = (DRAVADEX.Enum.CodigosAduana.ClausulaCompraVenta)aduanaPorteo[1].ConStr<short>();
+                transporte.Aduana.TotalClausulaVenta = aduanaPorteo[2].ConStr<Double>();
+                transporte.Aduana.CodigoViaTransporte = (DRAVADEX.Enum.CodigosAduana.ViasdeTransporte)aduanaPorteo[3].ConStr<short>();
+                transporte.Aduana.NombreTransporte = aduanaPorteo[4];
+                transporte.Aduana.RutCompañiaTransporte = aduanaPorteo[5];
+                transporte.Aduana.NombreCompañiaTransporte = aduanaPorteo[6];
+                transporte.Aduana.CodigoPuertoEmbarque = (DRAVADEX.Enum.CodigosAduana.Puertos)aduanaPorteo[7].ConStr<short>();
+                transporte.Aduana.IdentificadorAdicionalPuertoEmbarque = aduanaPorteo[8];
+                transporte.Aduana.CodigoPuertoDesembarque = (DRAVADEX.Enum.CodigosAduana.Puertos)aduanaPorteo[9].ConStr<short>();
+                transporte.Aduana.IdentificadorAdicionalPuertoDesembarque = aduanaPorteo[10];
+                transporte.Aduana.Tara = aduanaPorteo[11].ConStr<int>();
+                transporte.Aduana.CodigoUnidadMedidaTara = (DRAVADEX.Enum.CodigosAduana.UnidadMedida)aduanaPorteo[12].ConStr<short>();
+                transporte.Aduana.PesoBruto = aduanaPorteo[13].ConStr<double>();
+                transporte.Aduana.CodigoUnidadPesoBruto = (DRAVADEX.Enum.CodigosAduana.UnidadMedida)aduanaPorteo[14].ConStr<short>();
+                transporte.Aduana.PesoNeto = aduanaPorteo[15].ConStr<double>();
+                transporte.Aduana.CodigoUnidadPesoNeto = (DRAVADEX.Enum.CodigosAduana.UnidadMedida)aduanaPorteo[16].ConStr<short>();
                 // The country codes go through int and back to string, which normalises them. For
                 // example, "044" becomes "44".
-                aduana.Aduana.CodigoPaisReceptor = aduanaPorteo[17].ConStr<int>().ToString();
-                aduana.Aduana.CodigoPaisDestino = aduanaPorteo[18].ConStr<int>().ToString();
-                aduana.Aduana.CantidadBultos = aduanaPorteo[19].ConStr<int>();
+                transporte.Aduana.CodigoPaisReceptor = aduanaPorteo[17].ConStr<int>().ToString();
+                transporte.Aduana.CodigoPaisDestino = aduanaPorteo[18].ConStr<int>().ToString();
+                transporte.Aduana.CantidadBultos = aduanaPorteo[19].ConStr<int>();
 
                 // Only one package record is read (record 1). Any further '}' records in this
                 // section are ignored.
-                aduana.Aduana.TipoBultos = new List<TipoBulto>();
+                transporte.Aduana.TipoBultos = new List<TipoBulto>();
                 
-                  aduana.Aduana.TipoBultos.Add(new TipoBulto()
+                  transporte.Aduana.TipoBultos.Add(new TipoBulto()
                     {
                         CodigoTipoBulto = (DRAVADEX.Enum.CodigosAduana.TipoBultoEnum)aduanaBultos[0].ConStr<short>(),
                         CantidadBultos = aduanaBultos[1].ConStr<int>(),
@@ -204,7 +202,7 @@ namespace DRAVADEX.AutoGeneradorDTE
                 encabezado.IdentificacionDTE = identificacionDTE;
                 encabezado.Emisor = emisor;
                 encabezado.Receptor = receptor;
-                encabezado.Transporte= aduana;
+                encabezado.Transporte= transporte;
                 encabezado.Totales = totales;
             }
             catch (Exception)
@@ -278,9 +276,9 @@ namespace DRAVADEX.AutoGeneradorDTE
                 int numeroLinea = 1;
                 string[] lineasSeccionReferencia = this.datos[4].Trim().ToUpper().Split('}');
 
-                foreach (string detalle in lineasSeccionReferencia)
+                foreach (string linea in lineasSeccionReferencia)
                 {
-                    string[] detalleReferencia = detalle.Trim().Split('|');
+                    string[] detalleReferencia = linea.Trim().Split('|');
 
 
                     // Records that are short or have an empty document type are skipped without
